@@ -78,7 +78,7 @@ Public Class CRGerenciadorRelatorios
     Dim mTemParam As Boolean
 
     'Sub-relatorios
-    Dim mSubRels As New Collection
+    Dim mSubRels As New Microsoft.VisualBasic.Collection
 
     'informacoes sobre conexao com a base de dados
     Dim mDataSource As String = "" 'Server/DSN
@@ -169,7 +169,7 @@ Public Class CRGerenciadorRelatorios
 
         ' A new collection drops every subreport added so far.
         mSubRels = Nothing
-        mSubRels = New Collection
+        mSubRels = New Microsoft.VisualBasic.Collection
 
     End Sub
 
