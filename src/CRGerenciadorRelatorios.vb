@@ -283,7 +283,7 @@ Public Class CRGerenciadorRelatorios
         Set(ByVal Value As String)
             On Error Resume Next
 
-            mConnect = Value
+            mCnxString = Value
 
         End Set
     End Property
@@ -367,6 +367,7 @@ Public Class CRGerenciadorRelatorios
         On Error Resume Next
 
         GetNSubreports = 0
+        GetNSubreports = oReport.Subreports.Count
 
     End Function
 
@@ -471,6 +472,7 @@ Public Class CRGerenciadorRelatorios
         On Error Resume Next
 
         GetNthSubreportName = ""
+        GetNthSubreportName = oReport.Subreports(pArg).Name
         Exit Function
 
     End Function
@@ -1524,6 +1526,11 @@ ReportError:
 10250:              For Each oObjeto In oSubRelatorio.Parametros
                         For j = 0 To oSubReport.ParameterFields.Count - 1
                             If oSubReport.ParameterFields(j).ParameterFieldName = oObjeto.Nome Then
+                                If IsDate(oObjeto.Valor) Then
+                                    oSubReport.ParameterFields(j).CurrentValues.Add(CDate(oObjeto.Valor))
+                                Else
+                                    oSubReport.ParameterFields(j).CurrentValues.Add(oObjeto.Valor)
+                                End If
                             End If
                         Next j
                     Next oObjeto
