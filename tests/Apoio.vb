@@ -67,6 +67,11 @@ Friend Module Apoio
         Return File.ReadAllText(sArquivo)
     End Function
 
+    Public Sub ExportaComFalha(ByVal pGerenciador As CRGerenciadorRelatorios)
+        pGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
+        Assert.False(pGerenciador.Exporta(False))
+    End Sub
+
     Public Function Controles(Of T As Control)(ByVal pPai As Control) As IEnumerable(Of T)
         Return pPai.Controls.Cast(Of Control)().SelectMany(Function(c) If(TypeOf c Is T, {DirectCast(c, T)}, {}).Concat(Controles(Of T)(c)))
     End Function

@@ -20,9 +20,7 @@ Public Class ConexaoTestes
     Public Sub Metodo0_ClasseQueVerificaOBancoFalhaSemServidor()
         Dim oGerenciador = NovoGerenciador("")
         oGerenciador.WindowTitle = "###20"
-        oGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-
-        Assert.False(oGerenciador.Exporta(False))
+        ExportaComFalha(oGerenciador)
 
         Assert.Equal(1, oGerenciador.CodErro)
         Assert.StartsWith("fInicializaReport (Tipo banco: 2) - Linha: ", oGerenciador.MsgErro)
@@ -48,9 +46,7 @@ Public Class ConexaoTestes
     Public Sub Metodo1_Classe0SemPontoEVirgulaAposOServidorFalha()
         Dim oGerenciador = NovoGerenciador()
         oGerenciador.WindowTitle = "###01Provider=Microsoft.Jet.OLEDB.4.0;Data Source=C:\Dados\vendas.mdb"
-        oGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-
-        Assert.False(oGerenciador.Exporta(False))
+        ExportaComFalha(oGerenciador)
 
         Assert.StartsWith("fInicializaReport (Tipo banco: 0) - Linha: 10040", oGerenciador.MsgErro)
     End Sub

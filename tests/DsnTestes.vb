@@ -29,8 +29,7 @@ Public Class DsnTestes
         oChave.DeleteValue("B1CRHPROXY32")
         Try
             Dim oGerenciador = NovoGerenciadorDsn()
-            oGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-            Assert.False(oGerenciador.Exporta(False))
+            ExportaComFalha(oGerenciador)
             Assert.Equal(1, oGerenciador.CodErro)
             Assert.StartsWith("Driver ODBC {B1CRHPROXY32} (CR Integrated) não encontrado!", oGerenciador.MsgErro)
         Finally

@@ -18,7 +18,11 @@ Public Class RelatorioTestes
         Assert.Contains("Fórmula: Empresa | ""ACME""", sTexto)
         Assert.Contains("Tabela: Pedidos | Local=Pedidos | Servidor=SRV01 | Banco=VENDAS | Usuário=joao", sTexto)
         Assert.Contains("Subrelatório: Situacoes", sTexto)
+
+        ' Closing releases the report and the viewer.
+        Dim oViewer = Controles(Of UserControl)(oJanela).Single()
         oJanela.Close()
+        Assert.True(oViewer.IsDisposed)
     End Sub
 
     <Fact>
@@ -102,8 +106,7 @@ Public Class RelatorioTestes
     Public Sub Erros_VoltamAoChamador()
         Dim oSemArquivo = NovoGerenciador()
         oSemArquivo.ReportFileName = "/nao/existe/Vendas.rpt"
-        oSemArquivo.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-        Assert.False(oSemArquivo.Exporta(False))
+        ExportaComFalha(oSemArquivo)
         Assert.Equal(1, oSemArquivo.CodErro)
         Assert.StartsWith("Relatório não encontrado no caminho especificado!", oSemArquivo.MsgErro)
 
@@ -113,8 +116,7 @@ Public Class RelatorioTestes
 
         Dim oParametroDesconhecido = NovoGerenciador()
         oParametroDesconhecido.SetParametro("Inexistente=1", 0)
-        oParametroDesconhecido.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-        Assert.False(oParametroDesconhecido.Exporta(False))
+        ExportaComFalha(oParametroDesconhecido)
         Assert.Equal(1, oParametroDesconhecido.CodErro)
         Assert.StartsWith("fInicializaReport (Tipo banco: 0) - Linha: 10180 - ", oParametroDesconhecido.MsgErro)
     End Sub
@@ -139,8 +141,7 @@ Public Class RelatorioTestes
         Assert.DoesNotContain("{SITUACAO.Codigo}", ExportaTexto(oGerenciador))
 
         oGerenciador.AddSubRelatorio(New CRSubRelatorio With {.Nome = "Inexistente"})
-        oGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
-        Assert.False(oGerenciador.Exporta(False))
+        ExportaComFalha(oGerenciador)
         Assert.Contains("Linha: 10210", oGerenciador.MsgErro)
     End Sub
 
