@@ -4,21 +4,15 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Answers, as a user would, the modal dialogs that the code under test opens: records the text of
-''' each message box and closes it, and hands every other new form to the given answer.
+''' each message box and closes it, and hands every other new form to Responde.
 ''' </summary>
 Friend Class Dialogos
     Implements IDisposable
 
     Public ReadOnly Mensagens As New List(Of String)
-    Private ReadOnly mResponde As Action(Of Form)
-    Private ReadOnly mVistos As New HashSet(Of Form)
-    Private WithEvents mRelogio As New Timer With {.Interval = 100}
-
-    Public Sub New(Optional ByVal pResponde As Action(Of Form) = Nothing)
-        mResponde = pResponde
-        mVistos.UnionWith(Application.OpenForms.Cast(Of Form)())
-        mRelogio.Start()
-    End Sub
+    Public Responde As Action(Of Form)
+    Private ReadOnly mVistos As New HashSet(Of Form)(Application.OpenForms.Cast(Of Form)())
+    Private WithEvents mRelogio As New Timer With {.Interval = 100, .Enabled = True}
 
     Private Sub mRelogio_Tick(sender As Object, e As EventArgs) Handles mRelogio.Tick
         For Each oForm In Application.OpenForms.Cast(Of Form)().ToList()
@@ -26,14 +20,28 @@ Friend Class Dialogos
             If oForm.GetType().Name = "MessageBoxForm" Then
                 Mensagens.Add(CStr(oForm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(oForm)))
                 oForm.BeginInvoke(New Action(AddressOf oForm.Close))
-            ElseIf mResponde IsNot Nothing Then
-                oForm.BeginInvoke(New Action(Sub() mResponde(oForm)))
+            ElseIf Responde IsNot Nothing Then
+                oForm.BeginInvoke(New Action(Sub() Responde(oForm)))
             End If
         Next
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         mRelogio.Dispose()
+    End Sub
+
+End Class
+
+''' <summary>
+''' Every test runs with its dialogs answered, so that none waits on a message box.
+''' </summary>
+Public MustInherit Class TesteComDialogos
+    Implements IDisposable
+
+    Friend ReadOnly Dialogos As New Dialogos
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dialogos.Dispose()
     End Sub
 
 End Class

@@ -1,4 +1,5 @@
 Public Class ConexaoTestes
+    Inherits TesteComDialogos
 
     <Theory>
     <InlineData("###00", "Local=SITUACAO")>
@@ -58,11 +59,9 @@ Public Class ConexaoTestes
         Dim oGerenciador = NovoGerenciador(pServidor, pUsuario)
         oGerenciador.WindowTitle = "Erro de conexão"
 
-        Using oDialogos As New Dialogos
-            Assert.True(oGerenciador.Action(1))
-            Application.DoEvents()
-            Assert.Equal({pMensagem}, oDialogos.Mensagens)
-        End Using
+        Assert.True(oGerenciador.Action(1))
+
+        Assert.Equal({pMensagem}, Dialogos.Mensagens)
 
         Visualizador("Erro de conexão").Close()
     End Sub

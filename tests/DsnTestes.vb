@@ -4,6 +4,7 @@ Imports Microsoft.Win32
 ''' Need the database, DSN and driver entry that stubs/banco-dsn.sh sets up.
 ''' </summary>
 Public Class DsnTestes
+    Inherits TesteComDialogos
 
     Private Const CHAVE_DRIVERS As String = "Software\ODBC\ODBCINST.INI\ODBC Drivers"
 

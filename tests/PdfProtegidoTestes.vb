@@ -1,6 +1,7 @@
 Imports iTextSharp.text.pdf
 
 Public Class PdfProtegidoTestes
+    Inherits TesteComDialogos
 
     Private Shared Sub Preenche(ByVal pJanela As Form, ByVal pSenha As String, ByVal pConfirmacao As String, ByVal pBotao As String)
         pJanela.Controls.Find("txSenha", True).Single().Text = pSenha
@@ -11,13 +12,13 @@ Public Class PdfProtegidoTestes
     <Fact>
     Public Sub DialogoDeSenha_ConfereASenha()
         Dim sSenha As String = Nothing
-        Using oDialogos As New Dialogos, oJanela As New fInsereSenhaArquivo
+        Using oJanela As New fInsereSenhaArquivo
             AddHandler oJanela.SenhaPDF, Sub(s) sSenha = s
             oJanela.Show()
             Preenche(oJanela, " ", "abc", "btnAplica")
             Preenche(oJanela, "abc", "", "btnAplica")
             Preenche(oJanela, "abc", "abd", "btnAplica")
-            Assert.Equal({"Informe uma senha!", "Confirme a senha!", "As senhas digitadas não conferem! Verifique."}, oDialogos.Mensagens)
+            Assert.Equal({"Informe uma senha!", "Confirme a senha!", "As senhas digitadas não conferem! Verifique."}, Dialogos.Mensagens)
             Assert.Equal("", sSenha)
 
             Preenche(oJanela, " abc ", "abc", "btnAplica")
@@ -47,7 +48,7 @@ Public Class PdfProtegidoTestes
         Assert.Equal("Exportar PDF Protegido", oBotao.ToolTipText)
         Assert.Equal("99", oBotao.Tag)
 
-        Using oDialogos As New Dialogos(
+        Dialogos.Responde =
             Sub(oJanela)
                 If TypeOf oJanela Is fInsereSenhaArquivo Then
                     Preenche(oJanela, "s3nha", "s3nha", "btnAplica")
@@ -57,11 +58,10 @@ Public Class PdfProtegidoTestes
                     oNome.Text = Path.Combine(sPasta, "vendas.pdf")
                     DirectCast(oJanela.AcceptButton, Button).PerformClick()
                 End If
-            End Sub)
-            oBotao.PerformClick()
-            Assert.Equal({"Exportação concluída com sucesso!"}, oDialogos.Mensagens)
-        End Using
+            End Sub
+        oBotao.PerformClick()
 
+        Assert.Equal({"Exportação concluída com sucesso!"}, Dialogos.Mensagens)
         Assert.Equal("vendas.pdf", sSugestao)
         Assert.Equal({Path.Combine(sPasta, "vendas.pdf")}, Directory.GetFiles(sPasta))
         Assert.Throws(Of BadPasswordException)(Function() New PdfReader(Path.Combine(sPasta, "vendas.pdf")))
@@ -73,10 +73,10 @@ Public Class PdfProtegidoTestes
     Public Sub SegundoBotaoDaBarra_ExportaEAceitaCancelamento()
         Dim oBarra = BarraDoVisualizador(NovoGerenciador(), "PDF cancelado")
 
-        Using oDialogos As New Dialogos(Sub(oJanela) DirectCast(oJanela.Controls.Find("btnCancela", True).Single(), Button).PerformClick())
-            oBarra.Items(2).PerformClick()
-            Assert.Equal({"Exportação cancelada pelo usuário!"}, oDialogos.Mensagens)
-        End Using
+        Dialogos.Responde = Sub(oJanela) DirectCast(oJanela.Controls.Find("btnCancela", True).Single(), Button).PerformClick()
+        oBarra.Items(2).PerformClick()
+
+        Assert.Equal({"Exportação cancelada pelo usuário!"}, Dialogos.Mensagens)
 
         oBarra.FindForm().Close()
     End Sub

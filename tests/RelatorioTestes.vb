@@ -1,6 +1,7 @@
 Imports iTextSharp.text.pdf
 
 Public Class RelatorioTestes
+    Inherits TesteComDialogos
 
     <Fact>
     Public Sub Action_AbreOVisualizadorComOTituloEORelatorio()
