@@ -275,10 +275,11 @@ Namespace CrystalDecisions.CrystalReports.Engine
         ''' start and end page of 0 print every page.
         ''' </summary>
         Public Sub PrintToPrinter(ByVal pCopias As Integer, ByVal pAgrupar As Boolean, ByVal pPaginaInicial As Integer, ByVal pPaginaFinal As Integer)
+            Dim oLinhas = Linhas().ToList()
             For iCopia = 1 To pCopias
                 Console.WriteLine("Impressora: cópia {0} de {1}, páginas {2}", iCopia, pCopias,
                                   If(pPaginaInicial = 0 AndAlso pPaginaFinal = 0, "todas", pPaginaInicial & " a " & pPaginaFinal))
-                For Each sLinha In Linhas()
+                For Each sLinha In oLinhas
                     Console.WriteLine(sLinha)
                 Next
             Next
