@@ -75,6 +75,13 @@ Friend Module Apoio
         Return File.ReadAllText(sArquivo)
     End Function
 
+    ''' <summary>
+    ''' The table lines of the plain-text export, the report's first and then its subreports'.
+    ''' </summary>
+    Public Function TabelasExportadas(ByVal pGerenciador As CRGerenciadorRelatorios) As List(Of String)
+        Return ExportaTexto(pGerenciador).Split(ChrW(10)).Where(Function(l) l.StartsWith("Tabela:")).ToList()
+    End Function
+
     Public Sub ExportaComFalha(ByVal pGerenciador As CRGerenciadorRelatorios)
         pGerenciador.PrintFileName = Path.Combine(NovaPasta(), "x.txt")
         Assert.False(pGerenciador.Exporta(False))

@@ -9,7 +9,7 @@ Public Class ConexaoTestes
         Dim oGerenciador = NovoGerenciador()
         oGerenciador.WindowTitle = pTitulo
 
-        Dim oTabelas = ExportaTexto(oGerenciador).Split(ChrW(10)).Where(Function(l) l.StartsWith("Tabela:")).ToList()
+        Dim oTabelas = TabelasExportadas(oGerenciador)
 
         Assert.Equal(3, oTabelas.Count)
         Assert.All(oTabelas, Sub(l) Assert.Contains("| Servidor=SRV01 | Banco=VENDAS | Usuário=joao | Segurança integrada=False |", l))

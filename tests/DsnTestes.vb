@@ -17,7 +17,7 @@ Public Class DsnTestes
 
     <Fact>
     Public Sub Classe4Metodo0_ServidorDeTodasAsTabelasVemDoDsn()
-        Dim oTabelas = ExportaTexto(NovoGerenciadorDsn()).Split(ChrW(10)).Where(Function(l) l.StartsWith("Tabela:")).ToList()
+        Dim oTabelas = TabelasExportadas(NovoGerenciadorDsn())
 
         Assert.Equal(3, oTabelas.Count)
         Assert.All(oTabelas, Sub(l) Assert.Contains("| Servidor=DRIVER={B1CRHPROXY32};SERVERNODE=localhost;DATABASE=b1usuario | Banco=VENDAS | Usuário=b1usuario |", l))
