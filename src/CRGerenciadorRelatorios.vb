@@ -637,7 +637,6 @@ ReportError:
         If fExportaInterno(mTemPrompt) Then
             Exporta = True
         End If
-        ' Runs only when no error was raised; the error path leaves the hidden viewer open.
         customCRViewer.Close()
 
 ReportFinishRoutine:
@@ -653,6 +652,8 @@ ReportError:
 
         mCodErro = Err.Number
         mMsgErro = Err.Description
+        ' The hidden viewer is closed on this path too, and with it the report it holds.
+        If Not customCRViewer Is Nothing Then customCRViewer.Close()
         Resume ReportFinishRoutine
         Resume
 
@@ -686,10 +687,10 @@ ReportError:
 
                 If svfdExportacao.ShowDialog = DialogResult.OK Then
 
-                    ' Example: "C:\Saida\vendas.pdf" becomes "C:\Saida\vendas_temp.pdf". The
-                    ' unencrypted export goes to this path, and ApllyPWDToPDF writes the encrypted
-                    ' copy under the chosen name.
-                    pathTemp = svfdExportacao.FileName.Replace(".pdf", "_temp.pdf")
+                    ' Example: "C:\Saida\Vendas.PDF" becomes "C:\Saida\Vendas_temp.PDF", the
+                    ' extension matched in any case. The unencrypted export goes to this path, and
+                    ' ApllyPWDToPDF writes the encrypted copy under the chosen name.
+                    pathTemp = Regex.Replace(svfdExportacao.FileName, "\.pdf$", "_temp$0", RegexOptions.IgnoreCase)
 
                     ' The format was set to PDF above, so fExporta takes the branch that honours
                     ' this path instead of mDiskFileName.
@@ -712,7 +713,11 @@ ReportError:
             End If
 
         Catch ex As Exception
+            mCodErro = Err.Number
+            mMsgErro = Err.Description
+            fDeletePDF(pathTemp)
 
+            MessageBox.Show("Erro: " & Err.Number & " - " & Err.Description, "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Error)
         Finally
             svfdExportacao.Dispose()
             svfdExportacao = Nothing
@@ -725,9 +730,8 @@ ReportError:
     End Sub
 
     ''' <summary>
-    ''' Encrypts the temporary PDF and writes it under the same path with "_temp.pdf" replaced by
-    ''' ".pdf". The whole path is lower-cased first, e.g. "C:\Saida\Vendas_temp.pdf" becomes
-    ''' "c:\saida\vendas.pdf".
+    ''' Encrypts the temporary PDF and writes it under the same path without the "_temp" before
+    ''' its extension, e.g. "C:\Saida\Vendas_temp.PDF" becomes "C:\Saida\Vendas.PDF".
     ''' </summary>
     Private Sub ApllyPWDToPDF(ByVal pSenha As String, ByVal pCaminhoOrigem As String)
         ' This read is outside the Try, so a read failure goes to the caller's handler instead of
@@ -751,7 +755,7 @@ ReportError:
                                             )
                     destinoArquivo = destinoStream.ToArray()
 
-                    File.WriteAllBytes(pCaminhoOrigem.ToLower.Replace("_temp.pdf", ".pdf"), destinoArquivo)
+                    File.WriteAllBytes(Regex.Replace(pCaminhoOrigem, "_temp(\.pdf)$", "$1", RegexOptions.IgnoreCase), destinoArquivo)
                 End Using
             End Using
             ' The temporary file is removed only after the encrypted copy was written. On failure
@@ -880,7 +884,7 @@ ReportError:
                 myCharSeparatedValuesFormatOptions.SeparatorText = mCharFieldDelimiter
 
                 exportOptions.ExportFormatOptions = myCharSeparatedValuesFormatOptions
-                exportOptions.ExportFormatType = ExportFormatType.TabSeperatedText
+                exportOptions.ExportFormatType = ExportFormatType.CharacterSeparatedValues
             End If
 
             oReport.Export()
@@ -989,7 +993,7 @@ ReportError:
 
                 exportOptions.ExportFormatOptions = myCharSeparatedValuesFormatOptions
 
-                exportOptions.ExportFormatType = ExportFormatType.TabSeperatedText
+                exportOptions.ExportFormatType = ExportFormatType.CharacterSeparatedValues
 
             End If
 
@@ -1065,7 +1069,7 @@ ReportError:
     ''' <summary>
     ''' Opens the DSN with ADO only to read connection details, then returns an ODBC string for the
     ''' report. Example: schema "SCH" and extended properties "SERVERNODE={srv:1234};..." give
-    ''' "DRIVER={B1CRHPROXY32};SERVERNODE=srv:1234;DATABASE=SCH". Any failure returns "".
+    ''' "DRIVER={B1CRHPROXY32};SERVERNODE=srv:1234;DATABASE=SCH". A failure goes to the caller.
     ''' </summary>
     Private Function getCnnString(ByVal pDSN As String, ByVal pUserID As String, ByVal pUserPwd As String) As String
         Dim objADOConnection As New ADODB.Connection
@@ -1097,7 +1101,7 @@ ReportError:
             Next
             Return "DRIVER={B1CRHPROXY32};SERVERNODE=" & IP & ";DATABASE=" & DataBase
         Catch ex As Exception
-            Return ""
+            Throw
         Finally
             ' State 1 is the open state, so a connection that failed to open is not closed.
             If objADOConnection.State = 1 Then objADOConnection.Close()
@@ -1158,7 +1162,7 @@ ReportError:
                     Case 0
                         ' Class 4 under method 0 connects through the ODBC driver checked below.
                         ' Each table's ServerName receives the full connection string built by
-                        ' getCnnString, which is "" if that call failed.
+                        ' getCnnString; if that call fails, so does the initialisation.
                         If mBDClasse = 4 Then
 
 10050:                      If GetSystemDriverODBC("B1CRHPROXY32") = False Then
@@ -1452,11 +1456,10 @@ ReportError:
 10160:          If Trim(oReport.RecordSelectionFormula) = "" Then
                     oReport.RecordSelectionFormula = mSeletionFormula
                 Else
-                    ' The caller's formula is joined with AND to the one stored in the report,
-                    ' without parentheses, e.g. "{A.x} = 1 AND {A.y} > 2". A formula that needs
-                    ' grouping must bring its own.
+                    ' The caller's formula is joined with AND to the one stored in the report, each
+                    ' in parentheses, e.g. "({A.x} = 1) AND ({A.y} > 2 OR {A.z} = 3)".
                     If Trim(mSeletionFormula) <> "" Then
-                        oReport.RecordSelectionFormula = oReport.RecordSelectionFormula + " AND " + mSeletionFormula
+                        oReport.RecordSelectionFormula = "(" + oReport.RecordSelectionFormula + ") AND (" + mSeletionFormula + ")"
                     End If
                 End If
 
@@ -1508,9 +1511,9 @@ ReportError:
 
                     'Selection-Formula(passada na criacao do oReport)
 10230:              If Trim(oSubRelatorio.SeletionFormula) <> "" Then
-                        ' Same AND rule as the main report, with " AND " added only when the
-                        ' subreport already has a formula.
-                        oSubReport.RecordSelectionFormula = oSubReport.RecordSelectionFormula & IIf(oSubReport.RecordSelectionFormula.Trim <> "", " AND ", "") & oSubRelatorio.SeletionFormula
+                        ' Same AND rule as the main report, applied only when the subreport already
+                        ' has a formula.
+                        oSubReport.RecordSelectionFormula = IIf(oSubReport.RecordSelectionFormula.Trim <> "", "(" & oSubReport.RecordSelectionFormula & ") AND (" & oSubRelatorio.SeletionFormula & ")", oSubRelatorio.SeletionFormula)
                     End If
 
                     'Formulas-(feitas aqui).

@@ -114,8 +114,8 @@ Friend Class CustomCRViewer
     End Sub
 
     ''' <summary>
-    ''' Runs on a pool thread. If the token is cancelled first, it throws before Close and the
-    ''' report is not closed here.
+    ''' Runs on a pool thread while the closing handler waits for it. If the token is cancelled
+    ''' first, it throws before Close and the report is not closed here.
     ''' </summary>
     Private Sub TestTask(ByVal token As CancellationToken)
         token.ThrowIfCancellationRequested()
@@ -127,8 +127,8 @@ Friend Class CustomCRViewer
 
             Application.DoEvents()
         Catch ex As Exception
+            ' The form is already closing on the UI thread, which goes on once this task ends.
             mOcorreuErro = True
-            Me.Close()
         End Try
     End Sub
 
@@ -157,7 +157,7 @@ Friend Class CustomCRViewer
 
                 Dim token As CancellationToken = source.Token
 
-                Task.Factory.StartNew(Sub() TestTask(token), token)
+                Dim oTarefa As Task = Task.Factory.StartNew(Sub() TestTask(token), token)
 
                 Application.DoEvents()
 
@@ -167,6 +167,10 @@ Friend Class CustomCRViewer
 
                 ' Cancel the cancellation token source
                 source.Cancel()
+
+                ' Waits for the task, so the report is not disposed while it is being closed. A
+                ' cancelled task ends without raising here.
+                Task.WaitAny(oTarefa)
 
                 ' The viewer's source is cleared before the report is disposed. Relatorio is
                 ' Nothing afterwards, so calling Exibe again on this instance fails.

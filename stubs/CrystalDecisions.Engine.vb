@@ -262,8 +262,9 @@ Namespace CrystalDecisions.CrystalReports.Engine
                     End Using
                 Case ExportFormatType.CharacterSeparatedValues, ExportFormatType.TabSeperatedText
                     Dim oOpcoes = TryCast(ExportOptions.ExportFormatOptions, CharacterSeparatedValuesFormatOptions)
-                    Dim sSeparador = If(oOpcoes IsNot Nothing, oOpcoes.SeparatorText,
-                                        If(oFormato = ExportFormatType.TabSeperatedText, vbTab, ","))
+                    ' Tab-separated text always uses tabs; only character-separated values take a separator.
+                    Dim sSeparador = If(oFormato = ExportFormatType.TabSeperatedText, vbTab,
+                                        If(oOpcoes IsNot Nothing, oOpcoes.SeparatorText, ","))
                     File.WriteAllLines(sCaminho, Campos().Select(Function(c) String.Join(sSeparador, c)))
                 Case Else
                     File.WriteAllLines(sCaminho, {oFormato.ToString()}.Concat(Linhas()))

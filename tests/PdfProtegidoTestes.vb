@@ -41,7 +41,7 @@ Public Class PdfProtegidoTestes
 
     <Fact>
     Public Sub BotaoExportarPdfProtegido_GravaOPdfComSenha()
-        Dim sPasta = NovaPasta().ToLower()
+        Dim sPasta = NovaPasta()
         Dim sSugestao As String = Nothing
         Dim oBarra = BarraDoVisualizador(NovoGerenciador(), "PDF protegido")
         Dim oBotao = oBarra.Items.Cast(Of ToolStripItem)().First()
@@ -55,7 +55,7 @@ Public Class PdfProtegidoTestes
                 Else
                     Dim oNome = Controles(Of ComboBox)(oJanela).Single(Function(c) c.Text.EndsWith(".pdf"))
                     sSugestao = oNome.Text
-                    oNome.Text = Path.Combine(sPasta, "vendas.pdf")
+                    oNome.Text = Path.Combine(sPasta, "Vendas.PDF")
                     DirectCast(oJanela.AcceptButton, Button).PerformClick()
                 End If
             End Sub
@@ -63,9 +63,9 @@ Public Class PdfProtegidoTestes
 
         Assert.Equal({"Exportação concluída com sucesso!"}, Dialogos.Mensagens)
         Assert.Equal("vendas.pdf", sSugestao)
-        Assert.Equal({Path.Combine(sPasta, "vendas.pdf")}, Directory.GetFiles(sPasta))
-        Assert.Throws(Of BadPasswordException)(Function() New PdfReader(Path.Combine(sPasta, "vendas.pdf")))
-        Assert.True(New PdfReader(Path.Combine(sPasta, "vendas.pdf"), Text.Encoding.ASCII.GetBytes("s3nha")).IsEncrypted())
+        Assert.Equal({Path.Combine(sPasta, "Vendas.PDF")}, Directory.GetFiles(sPasta))
+        Assert.Throws(Of BadPasswordException)(Function() New PdfReader(Path.Combine(sPasta, "Vendas.PDF")))
+        Assert.True(New PdfReader(Path.Combine(sPasta, "Vendas.PDF"), Text.Encoding.ASCII.GetBytes("s3nha")).IsEncrypted())
         oBarra.FindForm().Close()
     End Sub
 

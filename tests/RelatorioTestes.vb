@@ -30,7 +30,7 @@ Public Class RelatorioTestes
     Public Sub Exporta_EscreveFormulasParametrosSelecaoELogon()
         Dim oGerenciador = NovoGerenciador()
         Dim sArquivo = Path.Combine(NovaPasta(), "saida.csv")
-        oGerenciador.SelectionFormula = "{Pedidos.Valor} > 100"
+        oGerenciador.SelectionFormula = "{Pedidos.Valor} > 100 OR {Pedidos.Urgente} = True"
         oGerenciador.SetFormula("Empresa = ""ACME""", 0)
         oGerenciador.SetParametro("DataInicial = 2024-01-31", 0)
         oGerenciador.SetParametro("Vendedor=Ana", 1)
@@ -42,7 +42,7 @@ Public Class RelatorioTestes
         Assert.True(oGerenciador.Exporta(False))
 
         Dim oLinhas = File.ReadAllLines(sArquivo)
-        Assert.Contains("Seleção;{Pedidos.Cancelado} = False AND {Pedidos.Valor} > 100", oLinhas)
+        Assert.Contains("Seleção;({Pedidos.Cancelado} = False) AND ({Pedidos.Valor} > 100 OR {Pedidos.Urgente} = True)", oLinhas)
         Assert.Contains("Fórmula;Empresa;""ACME""", oLinhas)
         Assert.Contains("Parâmetro;DataInicial;Data 2024-01-31", oLinhas)
         Assert.Contains("Parâmetro;Vendedor;Texto Ana", oLinhas)
@@ -100,6 +100,12 @@ Public Class RelatorioTestes
         Assert.True(oGerenciador.ExportaCmDialog(False, sArquivo))
 
         Assert.Equal(1, New PdfReader(sArquivo).NumberOfPages)
+
+        ' A field delimiter gives character-separated values with that separator.
+        oGerenciador.PrintFileCharSepSeparator = ";"
+        Dim sCsv = Path.Combine(NovaPasta(), "tela.csv")
+        Assert.True(oGerenciador.ExportaCmDialog(False, sCsv))
+        Assert.Contains("Subrelatório;Situacoes", File.ReadAllLines(sCsv))
         Visualizador("Na tela").Close()
     End Sub
 
@@ -125,19 +131,19 @@ Public Class RelatorioTestes
     <Fact>
     Public Sub SubRelatorio_RecebeSelecaoFormulasEParametros()
         Dim oGerenciador = NovoGerenciador()
-        Dim oSub As New CRSubRelatorio With {.Nome = "Situacoes", .SeletionFormula = "{SITUACAO.Codigo} = 7"}
+        Dim oSub As New CRSubRelatorio With {.Nome = "Situacoes", .SeletionFormula = "{SITUACAO.Codigo} = 7 OR {SITUACAO.Codigo} = 8"}
         oSub.Formulas.Add(New CRObjeto With {.Nome = "Legenda", .Valor = """Ativas"""})
         oSub.Parametros.Add(New CRObjeto With {.Nome = "Codigo", .Valor = "7"})
         oSub.Parametros.Add(New CRObjeto With {.Nome = "Codigo", .Valor = "2024-02-29"})
         oGerenciador.AddSubRelatorio(oSub)
 
         Dim sTexto = ExportaTexto(oGerenciador)
-        Assert.Contains("Seleção: {SITUACAO.Ativa} = True AND {SITUACAO.Codigo} = 7", sTexto)
+        Assert.Contains("Seleção: ({SITUACAO.Ativa} = True) AND ({SITUACAO.Codigo} = 7 OR {SITUACAO.Codigo} = 8)", sTexto)
         Assert.Contains("Fórmula: Legenda | ""Ativas""", sTexto)
         Assert.Contains("Parâmetro: Codigo | Texto 7 | Data 2024-02-29", sTexto)
 
         ' Subreports stay for later runs until cleared.
-        Assert.Contains("AND {SITUACAO.Codigo} = 7", ExportaTexto(oGerenciador))
+        Assert.Contains("AND ({SITUACAO.Codigo} = 7", ExportaTexto(oGerenciador))
         oGerenciador.ClearSubRelatorios()
         Assert.DoesNotContain("{SITUACAO.Codigo}", ExportaTexto(oGerenciador))
 
