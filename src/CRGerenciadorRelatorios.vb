@@ -696,10 +696,12 @@ ReportError:
                     ' this path instead of mDiskFileName.
                     If ExportaCmDialog(False, pathTemp) = True Then
 
+                        mCodErro = 0
                         ApllyPWDToPDF(senhaPDF, pathTemp)
 
-                        ' exibir mensagem: tipo OK, texto: "Exportação concluída com sucesso!"
-                        MessageBox.Show("Exportação concluída com sucesso!", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                        ' exibir mensagem: tipo OK, texto: "Exportação concluída com sucesso!",
+                        ' only when ApllyPWDToPDF recorded no error.
+                        If mCodErro = 0 Then MessageBox.Show("Exportação concluída com sucesso!", "Aviso", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If
 
                 Else
