@@ -1037,35 +1037,35 @@ ReportError:
     End Function
 
     Public Shared Function GetSystemDriverODBC(ByVal name As String) As Boolean
-        Dim libs As RegistryKey = Registry.LocalMachine.OpenSubKey("Software")
-        Dim ORACLE As Boolean = False
-        If libs Is Nothing = False Then
-            libs = libs.OpenSubKey("ODBC")
-            If libs Is Nothing = False Then
-                libs = libs.OpenSubKey("ODBCINST.INI")
-                If libs Is Nothing = False Then
-                    libs = libs.OpenSubKey("ODBC Drivers")
-                    If libs Is Nothing = False Then
-                        Dim ODBCNames As String() = libs.GetValueNames
+        Dim chave As RegistryKey = Registry.LocalMachine.OpenSubKey("Software")
+        Dim encontrado As Boolean = False
+        If chave Is Nothing = False Then
+            chave = chave.OpenSubKey("ODBC")
+            If chave Is Nothing = False Then
+                chave = chave.OpenSubKey("ODBCINST.INI")
+                If chave Is Nothing = False Then
+                    chave = chave.OpenSubKey("ODBC Drivers")
+                    If chave Is Nothing = False Then
+                        Dim ODBCNames As String() = chave.GetValueNames
                         For i As Integer = 0 To ODBCNames.Length - 1
                             ' Only the registry names are upper-cased, so the name passed in must
                             ' already be upper case to match. This reads the ODBC driver list
                             ' under HKLM\Software as the current process sees it through registry
                             ' redirection.
                             If ODBCNames(i).ToUpper = name Then
-                                ORACLE = True
+                                encontrado = True
                             End If
                         Next
                     End If
                     Try
-                        libs.Close()
+                        chave.Close()
                     Catch
 
                     End Try
                 End If
             End If
         End If
-        Return ORACLE
+        Return encontrado
     End Function
 
     ''' <summary>
