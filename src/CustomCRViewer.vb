@@ -117,7 +117,7 @@ Friend Class CustomCRViewer
     ''' Runs on a pool thread while the closing handler waits for it. If the token is cancelled
     ''' first, it throws before Close and the report is not closed here.
     ''' </summary>
-    Private Sub TestTask(ByVal token As CancellationToken)
+    Private Sub FechaRelatorio(ByVal token As CancellationToken)
         token.ThrowIfCancellationRequested()
 
         Try
@@ -157,7 +157,7 @@ Friend Class CustomCRViewer
 
                 Dim token As CancellationToken = source.Token
 
-                Dim oTarefa As Task = Task.Factory.StartNew(Sub() TestTask(token), token)
+                Dim oTarefa As Task = Task.Factory.StartNew(Sub() FechaRelatorio(token), token)
 
                 Application.DoEvents()
 
