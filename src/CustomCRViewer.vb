@@ -190,18 +190,18 @@ Friend Class CustomCRViewer
         End Try
     End Sub
 
-    Private Sub CrystalReportViewer1_HandleException(ByVal source As Object, ByVal e As CrystalDecisions.Windows.Forms.ExceptionEventArgs) Handles CRViewer1.HandleException
+    Private Sub CRViewer1_HandleException(ByVal source As Object, ByVal e As CrystalDecisions.Windows.Forms.ExceptionEventArgs) Handles CRViewer1.HandleException
         If TypeOf e.Exception Is CrystalDecisions.CrystalReports.Engine.EngineException Then
-            Dim crExeption As CrystalDecisions.CrystalReports.Engine.EngineException
-            crExeption = CType(e.Exception, CrystalDecisions.CrystalReports.Engine.EngineException)
+            Dim crException As CrystalDecisions.CrystalReports.Engine.EngineException
+            crException = CType(e.Exception, CrystalDecisions.CrystalReports.Engine.EngineException)
 
             ' Only these two ErrorIDs are marked handled. Any other engine error or other
             ' exception is left to the viewer's default handling.
-            If crExeption.ErrorID = &H1700 Then
+            If crException.ErrorID = &H1700 Then
                 ' Notifica toolbar que excessão foi tratada.
                 e.Handled = True
                 MessageBox.Show("Ocorreu um erro ao tentar conectar com o banco de dados.")
-            ElseIf crExeption.ErrorID = &H1800 Then
+            ElseIf crException.ErrorID = &H1800 Then
                 ' Notifica toolbar que excessão foi tratada.
                 e.Handled = True
                 MessageBox.Show("Parâmetros de login incorretos. Verifique seu usuário e senha.")
