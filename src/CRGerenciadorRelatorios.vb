@@ -937,7 +937,7 @@ ReportError:
         fExportaInterno = False
 
         ' An unset destination, the field's default, is treated as a disk file.
-        If mDestinationType = 0 Then
+        If mDestinationType = CrExpDestinationType.crExpNoDestination Then
             mDestinationType = CrExpDestinationType.crExpDataFile
         End If
 
