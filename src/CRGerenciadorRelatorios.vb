@@ -1102,8 +1102,6 @@ ReportError:
                 End If
             Next
             Return "DRIVER={B1CRHPROXY32};SERVERNODE=" & IP & ";DATABASE=" & DataBase
-        Catch ex As Exception
-            Throw
         Finally
             ' State 1 is the open state, so a connection that failed to open is not closed.
             If objADOConnection.State = 1 Then objADOConnection.Close()
